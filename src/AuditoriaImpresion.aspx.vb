@@ -1,0 +1,264 @@
+Imports System.Data.SqlClient
+Imports CrystalDecisions.CrystalReports.Engine
+
+''' <summary>
+''' Reprints the pending kitchen tickets of one table and reports every step as a row.
+''' </summary>
+Public Class AuditoriaImpresion
+    Inherits System.Web.UI.Page
+
+    Protected WithEvents mainsubmenu As Global.System.Web.UI.HtmlControls.HtmlGenericControl
+    Protected WithEvents lasMesas As Global.System.Web.UI.WebControls.DropDownList
+    Protected WithEvents Adelante As Global.System.Web.UI.WebControls.Button
+    Protected WithEvents resultado As Global.System.Web.UI.HtmlControls.HtmlGenericControl
+
+    Private r As New iPadClass
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        ' Response.Redirect ends the request here, so nothing below runs when this check sends the
+        ' user back to Ingreso.aspx.
+        If r.ChecaSeguridadEmpleado.GetUpperBound(0) <= 100 Then
+            Response.Redirect("Ingreso.aspx")
+        End If
+
+        mainsubmenu.InnerHtml = r.Menu
+        If Not IsPostBack Then
+            Dim saquesql As New SqlConnection(My.Settings.InfocajaConnectionString)
+            Dim yayasql As New SqlCommand
+            Dim midr As SqlDataReader = Nothing
+
+            yayasql.Connection = saquesql
+
+            ' Lists only tables with pending orders (QueHizo = 0). DISTINCT gives one entry per
+            ' table, not one per order.
+            yayasql.CommandText = "SELECT DISTINCT M.IdMesa, Mesa FROM Mesas M INNER JOIN Comandas C ON M.IdMesa = C.IdMesa WHERE QueHizo = 0"
+            lasMesas.Items.Clear()
+            Try
+                saquesql.Open()
+                midr = yayasql.ExecuteReader
+                If (midr.HasRows) Then
+                    Do While midr.Read
+                        lasMesas.Items.Add(New System.Web.UI.WebControls.ListItem(midr("Mesa"), midr("IdMesa")))
+                    Loop
+                End If
+                saquesql.Close()
+            Catch ex As Exception
+                resultado.InnerHtml = "<p>Error al leer Mesas:</p><p>" & ex.Message & "</p>"
+                If saquesql.State = ConnectionState.Open Then
+                    saquesql.Close()
+                End If
+            End Try
+        End If
+    End Sub
+
+
+    ''' <summary>
+    ''' Steps run in order: open the connection, load both report formats, resolve the cash
+    ''' register, then print the regular tickets and the master tickets. Each print step catches its
+    ''' own errors, so a failure in one still lets the next run.
+    ''' </summary>
+    Protected Sub Adelante_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Adelante.Click
+        ' If no table has pending orders the list is empty, and this conversion throws.
+        Dim laMesa As Integer = CInt(lasMesas.SelectedValue)
+        resultado.InnerHtml = ""
+        Dim saquesql As New SqlConnection(My.Settings.InfocajaConnectionString)
+        Dim yayasql As New SqlCommand
+        Dim midr As SqlDataReader
+
+        yayasql.Connection = saquesql
+        yayasql.CommandType = CommandType.Text
+
+        ' Each step adds a table row. The rows are wrapped in a table element only at the end, or
+        ' on the early exit below.
+        resultado.InnerHtml = "<tr><td>Abre conección con el servidor</td>"
+        Try
+            saquesql.Open()
+            resultado.InnerHtml &= "<td class=""exito"">OK</td></tr>"
+        Catch ex As Exception
+            resultado.InnerHtml &= "<td class=""fracaso"">Error: " & ex.Message & "</td></tr>"
+            resultado.InnerHtml = "<table>" & resultado.InnerHtml & "</table>"
+            Exit Sub
+        End Try
+
+        'si tiene el crap EL formato de comanda, mandar imprimir, si no, generarlo desde el programador
+        Dim ReporteComandaCrystal As Object = Nothing
+        Dim ReporteComandaMaestraCrystal As Object = Nothing
+
+        resultado.InnerHtml &= "<tr><td>Carga formato de Comanda</td>"
+        Dim resp As String = "OK cargado del Sistema de " & r.DirectorioReportes
+        ' A report file already on disk takes precedence. Only when it is missing is the built-in
+        ' report written out, so later requests load the disk copy. resp tells the two sources
+        ' apart.
+        If Not My.Computer.FileSystem.FileExists(r.DirectorioReportes & "\Comanda.rpt") Then
+            Dim TempComandaCrystal As New ReportDocument
+            TempComandaCrystal = New Comanda
+
+            If (Not My.Computer.FileSystem.DirectoryExists(r.DirectorioReportes)) Then
+                My.Computer.FileSystem.CreateDirectory(r.DirectorioReportes)
+            End If
+            r.RevisaServidorCheque(TempComandaCrystal)
+            TempComandaCrystal.SaveAs(r.DirectorioReportes & "\Comanda.rpt", False)
+            resp = "OK cargado del Sistema"
+        End If
+        ReporteComandaCrystal = New ReportDocument
+        ReporteComandaCrystal.Load(r.DirectorioReportes & "\Comanda.rpt")
+
+        resultado.InnerHtml &= "<td class=""exito"">" & resp & "</td></tr>"
+
+        resultado.InnerHtml &= "<tr><td>Carga formato de Comanda Maestra</td>"
+        resp = "OK cargado del Sistema de " & r.DirectorioReportes
+        If Not My.Computer.FileSystem.FileExists(r.DirectorioReportes & "\ComandaMaestra.rpt") Then
+            Dim TempComandaMaestraCrystal As New ReportDocument
+            TempComandaMaestraCrystal = New ComandaMaestra
+
+            If (Not My.Computer.FileSystem.DirectoryExists(r.DirectorioReportes)) Then
+                My.Computer.FileSystem.CreateDirectory(r.DirectorioReportes)
+            End If
+            r.RevisaServidorCheque(TempComandaMaestraCrystal)
+            TempComandaMaestraCrystal.SaveAs(r.DirectorioReportes & "\ComandaMaestra.rpt", False)
+            resp = "OK cargado del Sistema"
+        End If
+        ReporteComandaMaestraCrystal = New ReportDocument
+        ReporteComandaMaestraCrystal.Load(r.DirectorioReportes & "\ComandaMaestra.rpt")
+
+        resultado.InnerHtml &= "<td class=""exito"">" & resp & "</td></tr>"
+
+        ' The regular ticket clears Text3. Only the master tickets set a header there.
+        CType(ReporteComandaCrystal.ReportDefinition.ReportObjects.Item("Text3"), CrystalDecisions.CrystalReports.Engine.TextObject).Text = ""
+
+        resultado.InnerHtml &= "<tr><td>Busca Estación de la Caja</td>"
+        Dim IdCaja As Integer = r.TraeCajaDeEstacion(laMesa)
+
+        ' A negative value means no cash register was found for the table. The session's register
+        ' is the fallback. With neither, IdCaja stays negative and no printer rows match it.
+        If IdCaja < 0 AndAlso Session("s_Caja") IsNot Nothing Then
+            IdCaja = CInt(Session("s_Caja"))
+        End If
+
+        resultado.InnerHtml &= "<td class=""exito"">OK Caja no. " & CStr(IdCaja) & "</td></tr>"
+
+        resultado.InnerHtml &= "<tr><td>Ejecuta query para imprimir:</td>"
+        ' On this cash register, a printer mapped to the product itself wins over one mapped to
+        ' its group. DISTINCT yields each printer name once, however many orders the table has.
+        yayasql.CommandText = "SELECT DISTINCT CASE WHEN IxC1.NombreEnCaja IS NULL THEN IxC.NombreEnCaja ELSE IxC1.NombreEnCaja END as NombreEnCaja " & _
+        "FROM Comandas C  INNER JOIN Productos P ON C.IdProducto = P.IdProducto " & _
+        " INNER JOIN GrupoProductos G ON P.IdGrupo = G.IdGrupo " & _
+        " LEFT JOIN ImpresorasPorGrupoProducto IxGP ON G.IdGrupo = IxGP.IdGrupo " & _
+        " LEFT JOIN ImpresorasPorCaja IxC ON IxGP.IdImpresora = IxC.IdImpresora " & _
+        "AND IxC.IdCaja = " & IdCaja.ToString & _
+        "LEFT JOIN ImpresorasPorGrupoProducto IxGP1 ON P.IdProducto = IxGP1.IdProducto " & _
+        "LEFT JOIN ImpresorasPorCaja IxC1 ON IxGP1.IdImpresora = IxC1.IdImpresora " & _
+        "AND IxC1.IdCaja = " & IdCaja.ToString & _
+        " WHERE C.IdMesa = " & laMesa & " AND C.QueHizo = 0 "
+
+        Try
+            midr = yayasql.ExecuteReader
+            If midr.HasRows Then
+                resultado.InnerHtml &= "<td class=""exito"">OK</td></tr>"
+                Do While midr.Read
+                    resultado.InnerHtml &= "<tr><td>Imprimiendo Comanda en:<br>" & midr("NombreEnCaja") & "</td>"
+                    resp = r.ConfigureCrystalReports(ReporteComandaCrystal, laMesa, IdCaja, 0, "", midr("NombreEnCaja").ToString, 0)
+                    ' A nonempty return from ConfigureCrystalReports is taken as the error
+                    ' message.
+                    If resp.Length > 0 Then
+                        resultado.InnerHtml &= "<td class=""fracaso"">Error al imprimir Comanda:<br>" & resp & "</td></tr>"
+                    Else
+                        resultado.InnerHtml &= "<td class=""exito"">OK</td></tr>"
+                    End If
+                Loop
+            Else
+                ' The query text is shown so the missing printer mapping can be traced.
+                resultado.InnerHtml &= "<td class=""fracaso"">No encontró nada para imprimir<br>" & yayasql.CommandText & "</td></tr>"
+            End If
+            midr.Close()
+        Catch ex As Exception
+            resultado.InnerHtml &= "<td class=""fracaso"">Error al imprimir Comanda:<br>" & ex.Message & "</td></tr>"
+        End Try
+
+        'imprimir comanda maestra de alimentos si debe y si hay
+
+        If r(48) <> "0" Then
+            resultado.InnerHtml &= "<tr><td>Imprimiendo Comanda Maestra de Alimentos</td>"
+            ' The same master report object serves food and drinks, so Text3 is set before each
+            ' pass.
+            CType(ReporteComandaMaestraCrystal.ReportDefinition.ReportObjects.Item("Text3"), CrystalDecisions.CrystalReports.Engine.TextObject).Text = "* COMANDA MAESTRA *" & vbCrLf & "ALIMENTOS"
+            ' Only food rows ('A') flagged for the master ticket count. With none, no master
+            ' ticket is printed.
+            yayasql.CommandText = "SELECT COUNT(IdComanda) FROM Comandas C INNER JOIN Productos P ON C.IdProducto = P.IdProducto INNER JOIN GrupoProductos G ON G.IdGrupo = P.IdGrupo WHERE IdMesa = " & laMesa & " AND QueHizo = 0 AND Familia = 'A' AND IncluirEnComandaMaestra = 1 "
+            Try
+                If yayasql.ExecuteScalar <> 0 Then
+                    yayasql.CommandText = "SELECT NombreEnCaja FROM Impresoras " & _
+                        " INNER JOIN ImpresorasPorCaja AS IxC ON Impresoras.IdImpresora = IxC.IdImpresora AND IxC.IdCaja = " & IdCaja.ToString & " WHERE CHARINDEX('A',ImprimeComandaMaestra) > 0 "
+                    midr = yayasql.ExecuteReader
+                    If midr.HasRows Then
+                        ' Error text accumulates across every copy and every printer, so one row
+                        ' reports all failures together. An empty result means all of them
+                        ' succeeded.
+                        resp = ""
+                        Do While midr.Read
+                            ' One pass per printer for each copy counted by r(48). For example,
+                            ' r(48) = "2" with two matching printers gives four prints.
+                            For j As Integer = 1 To CInt(r(48))
+                                resp &= r.ConfigureCrystalReports(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "A", midr("NombreEnCaja").ToString, 0)
+                            Next
+                        Loop
+                        If resp.Length > 0 Then
+                            resultado.InnerHtml &= "<td class=""fracaso"">Error al imprimir Comanda Maestra de Alimentos:<br>" & resp & "</td></tr>"
+                        Else
+                            resultado.InnerHtml &= "<td class=""exito"">OK</td></tr>"
+                        End If
+                    Else
+                        resultado.InnerHtml &= "<td class=""exito"">No hay Alimentos en esta Comanda</td></tr>"
+                    End If
+                    midr.Close()
+                Else
+                    resultado.InnerHtml &= "<td class=""exito"">No hay Alimentos en esta Comanda</td></tr>"
+                End If
+            Catch ex As Exception
+                resultado.InnerHtml &= "<td class=""fracaso"">Error al imprimir Comanda Maestra de Alimentos<br>" & ex.Message & "</td></tr>"
+            End Try
+        End If
+        'imprimir comanda maestra de bebidas si debe y si hay
+
+        If r(49) <> "0" Then
+            resultado.InnerHtml &= "<tr><td>Imprimiendo Comanda Maestra de Bebidas</td>"
+            CType(ReporteComandaMaestraCrystal.ReportDefinition.ReportObjects.Item("Text3"), CrystalDecisions.CrystalReports.Engine.TextObject).Text = "* COMANDA MAESTRA *" & vbCrLf & "BEBIDAS"
+            yayasql.CommandText = "SELECT COUNT(IdComanda) FROM Comandas C INNER JOIN Productos P ON C.IdProducto = P.IdProducto INNER JOIN GrupoProductos G ON G.IdGrupo = P.IdGrupo WHERE IdMesa = " & laMesa & " AND QueHizo = 0 AND Familia = 'B' AND IncluirEnComandaMaestra = 1 "
+            Try
+                If yayasql.ExecuteScalar <> 0 Then
+                    yayasql.CommandText = "SELECT NombreEnCaja FROM Impresoras " & _
+                        "INNER JOIN ImpresorasPorCaja AS IxC ON Impresoras.IdImpresora = IxC.IdImpresora AND IxC.IdCaja = " & IdCaja.ToString & " WHERE CHARINDEX('B',ImprimeComandaMaestra) > 0 "
+                    midr = yayasql.ExecuteReader
+                    If midr.HasRows Then
+                        resp = ""
+                        Do While midr.Read
+                            For j As Integer = 1 To CInt(r(49))
+                                resp &= r.ConfigureCrystalReports(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "B", midr("NombreEnCaja").ToString, 0)
+                            Next
+                        Loop
+                        If resp.Length > 0 Then
+                            resultado.InnerHtml &= "<td class=""fracaso"">Error al imprimir Comanda Maestra de Bebidas:<br>" & resp & "</td></tr>"
+                        Else
+                            resultado.InnerHtml &= "<td class=""exito"">OK</td></tr>"
+                        End If
+                    Else
+                        resultado.InnerHtml &= "<td class=""exito"">No hay Bebidas en esta Comanda</td></tr>"
+                    End If
+                    midr.Close()
+                Else
+                    resultado.InnerHtml &= "<td class=""exito"">No hay Bebidas en esta Comanda</td></tr>"
+                End If
+            Catch ex As Exception
+                resultado.InnerHtml &= "<td class=""fracaso"">Error al imprimir Comanda Maestra de Bebidas<br>" & ex.Message & "</td></tr>"
+            End Try
+
+        End If
+
+        ' The reader steps catch their own errors, so the connection is closed here after all of
+        ' them.
+        If saquesql.State = ConnectionState.Open Then
+            saquesql.Close()
+        End If
+        resultado.InnerHtml = "<table border=""1"">" & resultado.InnerHtml & "</table>"
+    End Sub
+End Class
