@@ -27,6 +27,7 @@ Public Class EditaProducto
             Dim Mensaje As String = "0"
             Dim NumComanda As String = ""
             Dim Cantidades As String = ""
+            Dim Modificacion As String = ""
             If Not Request("IdComanda") Is Nothing Then
                 IdComanda = Request("IdComanda")
             End If
@@ -43,7 +44,6 @@ Public Class EditaProducto
                 Cantidad = CDbl(Request("cantidad"))
             End If
             If Not Request("Modificadores") Is Nothing Then
-                Dim Modificacion As String
                 Modificacion = Request("Modificadores")
             End If
             If Not Request("Especial") Is Nothing Then
@@ -59,10 +59,10 @@ Public Class EditaProducto
                 Cantidades = Request("Cantidades")
             End If
             If IdComanda <> 0 Then
-                Mensaje = iP.CorrigeProducto(IdMesa, Cantidad, IdProducto, Cantidades, Especial, Tiempo, Persona, IdComanda, IdEmpleado)
+                Mensaje = iP.CorrigeProducto(IdMesa, Cantidad, IdProducto, Cantidades, Especial, Tiempo, Persona, IdComanda, IdEmpleado, Modificacion)
             Else
                 NumComanda = iP.SiguienteComandaDeEstaMesa(IdMesa)
-                Mensaje = iP.MeteOrden(IdMesa, Cantidad, IdProducto, Cantidades, Especial, Tiempo, Persona, "", NumComanda)
+                Mensaje = iP.MeteOrden(IdMesa, Cantidad, IdProducto, Cantidades, Especial, Tiempo, Persona, Modificacion, NumComanda)
 
             End If
 

@@ -1,0 +1,14 @@
+<%@ Page Language="C#" AutoEventWireup="false" CodeBehind="AuditoriaImpresion.aspx.vb" Inherits="Movil.AuditoriaImpresion" %>
+<!DOCTYPE html>
+<html>
+<head><title>Movil - Reimprimir comandas</title><meta name="viewport" content="width=device-width" /></head>
+<body>
+  <div id="mainsubmenu" runat="server"></div>
+  <form id="Forma" runat="server">
+    <label for="lasMesas">Mesa:</label>
+    <asp:DropDownList ID="lasMesas" runat="server" />
+    <asp:Button ID="Adelante" runat="server" Text="Adelante" />
+    <div id="resultado" runat="server"></div>
+  </form>
+</body>
+</html>

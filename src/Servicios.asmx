@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Servicios.asmx.vb" Class="Movil.Servicios" %>
