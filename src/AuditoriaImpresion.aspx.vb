@@ -149,7 +149,8 @@ Public Class AuditoriaImpresion
         "LEFT JOIN ImpresorasPorGrupoProducto IxGP1 ON P.IdProducto = IxGP1.IdProducto " & _
         "LEFT JOIN ImpresorasPorCaja IxC1 ON IxGP1.IdImpresora = IxC1.IdImpresora " & _
         "AND IxC1.IdCaja = " & IdCaja.ToString & _
-        " WHERE C.IdMesa = " & laMesa & " AND C.QueHizo = 0 "
+        " WHERE C.IdMesa = " & laMesa & " AND C.QueHizo = 0 " & _
+        "AND CASE WHEN IxC1.NombreEnCaja IS NULL THEN IxC.NombreEnCaja ELSE IxC1.NombreEnCaja END IS NOT NULL "
 
         Try
             midr = yayasql.ExecuteReader

@@ -1,8 +1,8 @@
 ' Stand-in for the Crystal Reports engine and the printers: it renders nothing.
-' A report is its text objects. SaveAs and Load keep them in the file given as plain JSON, and
-' printing writes one JSON file per print into the spool folder (environment variable
-' CRYSTAL_SPOOL, else <temp>/crystal-spool) with the printer, the report's database logon, its
-' text objects and the rows that the program handed to the report.
+' A report is its text objects and its database logon. SaveAs and Load keep them in the file
+' given as plain JSON ({"Textos": {...}, "Logon": {...}}), and printing writes one JSON file per
+' print into the spool folder (environment variable CRYSTAL_SPOOL, else <temp>/crystal-spool)
+' with the printer, the logon, the text objects and the rows that the program handed to the report.
 Imports System.IO
 Imports System.Web.Script.Serialization
 
@@ -66,14 +66,15 @@ Namespace CrystalDecisions.CrystalReports.Engine
         End Sub
 
         Protected Sub LeeTextos(archivo As Stream)
-            Dim textos As Dictionary(Of String, String)
+            Dim reporte As Dictionary(Of String, Dictionary(Of String, String))
             Using lector As New StreamReader(archivo)
-                textos = New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, String))(lector.ReadToEnd())
+                reporte = New JavaScriptSerializer().Deserialize(Of Dictionary(Of String, Dictionary(Of String, String)))(lector.ReadToEnd())
             End Using
             ReportDefinition.ReportObjects.Clear()
-            For Each t In textos
+            For Each t In reporte("Textos")
                 ReportDefinition.ReportObjects.Add(New TextObject With {.Name = t.Key, .Text = t.Value})
             Next
+            If reporte.ContainsKey("Logon") Then logon = reporte("Logon")
         End Sub
 
         Private Function Textos() As Dictionary(Of String, String)
@@ -85,7 +86,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
         End Function
 
         Public Sub SaveAs(filename As String, useObjectFormat As Boolean)
-            File.WriteAllText(filename, New JavaScriptSerializer().Serialize(Textos()))
+            File.WriteAllText(filename, New JavaScriptSerializer().Serialize(New Dictionary(Of String, Object) From {{"Textos", Textos()}, {"Logon", logon}}))
         End Sub
 
         Public Sub SetDatabaseLogon(user As String, password As String, server As String, database As String)
