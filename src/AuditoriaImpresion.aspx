@@ -1,7 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" CodeBehind="AuditoriaImpresion.aspx.vb" Inherits="Movil.AuditoriaImpresion" %>
 <!DOCTYPE html>
 <html>
-<head><title>Movil - Reimprimir comandas</title><meta name="viewport" content="width=device-width" /></head>
+<head><meta charset="utf-8" /><title>Movil - Reimprimir comandas</title><meta name="viewport" content="width=device-width" /></head>
 <body>
   <div id="mainsubmenu" runat="server"></div>
   <form id="Forma" runat="server">

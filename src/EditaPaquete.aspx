@@ -1,7 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" CodeBehind="EditaPaquete.aspx.vb" Inherits="Movil.EditaPaquete" %>
 <!DOCTYPE html>
 <html>
-<head><title>Movil - Paquete</title><meta name="viewport" content="width=device-width" /></head>
+<head><meta charset="utf-8" /><title>Movil - Paquete</title><meta name="viewport" content="width=device-width" /></head>
 <body>
   <div id="mainsubmenu" runat="server"></div>
   <h2><span id="Nuevo" runat="server"></span> <a id="alaMesa" runat="server">Mesa <span id="EstaMesa" runat="server"></span></a></h2>

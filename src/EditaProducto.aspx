@@ -1,7 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" CodeBehind="EditaProducto.aspx.vb" Inherits="Movil.EditaProducto" %>
 <!DOCTYPE html>
 <html>
-<head><title>Movil - Producto</title><meta name="viewport" content="width=device-width" /></head>
+<head><meta charset="utf-8" /><title>Movil - Producto</title><meta name="viewport" content="width=device-width" /></head>
 <body>
   <div id="mainsubmenu" runat="server"></div>
   <h2><span id="Nuevo" runat="server"></span> <a id="alaMesa" runat="server">Mesa <span id="EstaMesa" runat="server"></span></a></h2>
@@ -15,9 +15,9 @@
     <input type="hidden" id="NumComanda" runat="server" />
     <input type="hidden" id="OndeVoy" runat="server" />
     <input type="hidden" id="Cantidades" runat="server" />
-    <span id="PuedeBorrar" runat="server" hidden></span>
-    <span id="PideMotivo" runat="server" hidden></span>
-    <span id="PuedeNegativo" runat="server" hidden></span>
+    <span id="PuedeBorrar" runat="server" style="display:none"></span>
+    <span id="PideMotivo" runat="server" style="display:none"></span>
+    <span id="PuedeNegativo" runat="server" style="display:none"></span>
   </form>
   <p>Movil <asp:Label ID="Version" runat="server" /></p>
 </body>

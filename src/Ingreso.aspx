@@ -1,7 +1,7 @@
 <%@ Page Language="C#" AutoEventWireup="false" CodeBehind="Ingreso.aspx.vb" Inherits="Movil.Ingreso" %>
 <!DOCTYPE html>
 <html>
-<head><title>Movil - Ingreso</title><meta name="viewport" content="width=device-width" /></head>
+<head><meta charset="utf-8" /><title>Movil - Ingreso</title><meta name="viewport" content="width=device-width" /></head>
 <body>
   <form id="Forma" runat="server">
     <h1>Movil <asp:Label ID="Version" runat="server" /></h1>

@@ -17,7 +17,7 @@ INSERT INTO GruposModificadores VALUES (1, 'Término', 1, 1), (2, 'Extras', 0, 0
 INSERT INTO Modificadores VALUES (1, 'TM', 'Término medio', 0, 1), (2, 'BC', 'Bien cocido', 0, 1), (3, 'XQ', 'Extra queso', 10, 2), (4, 'SC', 'Sin cebolla', NULL, 2);
 INSERT INTO ModificadoresProductos VALUES (1, 1), (1, 2), (1, 3), (1, 4), (2, 4);
 INSERT INTO GrupoModificadoresProductos VALUES (2, 1, 0, 2);
-INSERT INTO Mesas VALUES (1, '1'), (2, '2'), (3, '3'), (4, '4'), (5, 'Barra');
+INSERT INTO Mesas VALUES (1, '1'), (2, '2'), (3, '3'), (4, '4'), (5, 'Barra'), (6, '6'), (7, '7'), (8, '8');
 INSERT INTO Impresoras VALUES (1, 'Cocina', ''), (2, 'Barra', ''), (3, 'Caja', 'AB');
 INSERT INTO ImpresorasPorCaja VALUES (1, 1, 'COCINA'), (2, 1, 'BARRA'), (3, 1, 'CAJA'), (3, 2, 'CAJA2');
 -- Food and packages print in the kitchen, drinks at the bar; Pastel, by its own mapping, at the cash register.
