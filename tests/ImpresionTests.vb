@@ -52,5 +52,14 @@ Public Class ImpresionTests
         html = Reimprime(n, "5", impresiones)
         Assert.Contains("OK Caja no. 1", html)
         Assert.Equal({"CAJA||Barra:Pastel"}, impresiones) ' Pastel's own printer wins over its group's
+        ' The session's cash register is the one whose Codigo is this machine's hashed MAC address.
+        Dim mac As String = NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().Select(Function(i) i.GetPhysicalAddress().ToString()).First(Function(m) m.Trim("0"c) <> "")
+        Navegador.Filas("UPDATE Cajas SET Codigo = '" & Convert.ToBase64String(Security.Cryptography.SHA1.HashData(Text.Encoding.Unicode.GetBytes(mac))) & "' WHERE IdCaja = 2")
+        Try
+            n.Ingresa("1234")
+            Assert.Contains("OK Caja no. 2", Reimprime(n, "5", impresiones))
+        Finally
+            Navegador.Filas("UPDATE Cajas SET Codigo = 'sin-codigo-2' WHERE IdCaja = 2")
+        End Try
     End Sub
 End Class
