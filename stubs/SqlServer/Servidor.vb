@@ -344,7 +344,7 @@ Module Servidor
             If declarado.Contains("BIT") Then
                 tipos(i) = "B"c
             ElseIf declarado.Contains("INT") Then
-                tipos(i) = If(valores.All(Function(v) Convert.ToInt64(v) = CInt(Math.Max(Math.Min(Convert.ToInt64(v), Integer.MaxValue), Integer.MinValue))), "I"c, "L"c)
+                tipos(i) = If(valores.All(Function(v) Convert.ToInt64(v) >= Integer.MinValue AndAlso Convert.ToInt64(v) <= Integer.MaxValue), "I"c, "L"c)
             ElseIf {"MONEY", "DEC", "NUM", "FLOAT", "REAL"}.Any(Function(t) declarado.Contains(t)) Then
                 tipos(i) = "F"c
             ElseIf declarado.Contains("BINARY") Then
