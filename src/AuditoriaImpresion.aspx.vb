@@ -58,7 +58,11 @@ Public Class AuditoriaImpresion
     ''' own errors, so a failure in one still lets the next run.
     ''' </summary>
     Protected Sub Adelante_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Adelante.Click
-        ' If no table has pending orders the list is empty, and this conversion throws.
+        ' If no table has pending orders the list is empty, and there is nothing to print.
+        If lasMesas.SelectedValue = "" Then
+            resultado.InnerHtml = "<p>No encontró nada para imprimir</p>"
+            Exit Sub
+        End If
         Dim laMesa As Integer = CInt(lasMesas.SelectedValue)
         resultado.InnerHtml = ""
         Dim saquesql As New SqlConnection(My.Settings.InfocajaConnectionString)
@@ -98,6 +102,7 @@ Public Class AuditoriaImpresion
             End If
             r.RevisaServidorCheque(TempComandaCrystal)
             TempComandaCrystal.SaveAs(r.DirectorioReportes & "\Comanda.rpt", False)
+            TempComandaCrystal.Dispose()
             resp = "OK cargado del Sistema"
         End If
         ReporteComandaCrystal = New ReportDocument
@@ -116,6 +121,7 @@ Public Class AuditoriaImpresion
             End If
             r.RevisaServidorCheque(TempComandaMaestraCrystal)
             TempComandaMaestraCrystal.SaveAs(r.DirectorioReportes & "\ComandaMaestra.rpt", False)
+            TempComandaMaestraCrystal.Dispose()
             resp = "OK cargado del Sistema"
         End If
         ReporteComandaMaestraCrystal = New ReportDocument
@@ -255,11 +261,13 @@ Public Class AuditoriaImpresion
 
         End If
 
-        ' The reader steps catch their own errors, so the connection is closed here after all of
-        ' them.
+        ' The reader steps catch their own errors, so the connection is closed and both reports
+        ' are released here after all of them.
         If saquesql.State = ConnectionState.Open Then
             saquesql.Close()
         End If
+        ReporteComandaCrystal.Dispose()
+        ReporteComandaMaestraCrystal.Dispose()
         resultado.InnerHtml = "<table border=""1"">" & resultado.InnerHtml & "</table>"
     End Sub
 End Class

@@ -162,7 +162,7 @@ Public Class EditaProducto
         Dim Inicio As Boolean = False
         Especial = ""
         olEdita.InnerHtml = ""
-        If lee.HasRows Then
+        If lee IsNot Nothing AndAlso lee.HasRows Then
             While lee.Read()
                 If Inicio = False Then
                     ' Para agregar el input hidden que genera los mínimos o máximos del producto
@@ -232,7 +232,7 @@ Public Class EditaProducto
             olEdita.InnerHtml &= "<li><label for=""ModEsp"">Modificador Especial: </label></li>" _
             & "<li><input class=""texto"" id=""ModEsp"" type=""text"" name=""Especial"" value=""" & Server.HtmlEncode(Especial) & """ /></li>"
         End If
-        lee.Close()
+        If lee IsNot Nothing Then lee.Close()
         conn.Close()
         olEdita.InnerHtml &= "<hr />" _
         & "<li><label>Tiempo: </label></li><li><ul class=""masmenos"">" _

@@ -10,16 +10,13 @@ Partial Public Class Ingreso
     Dim vieneDePHP As Integer = 0
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If Request.QueryString("BD") IsNot Nothing Then
+            ' The settings serve every user, so the catalog that the URL names is not taken: the
+            ' configured database stays, and the visitor logs in with a key of their own.
             Dim constructorConexion As New SqlConnectionStringBuilder(My.Settings.InfocajaConnectionString)
-            If constructorConexion.ShouldSerialize("Initial Catalog") Then
-                constructorConexion.InitialCatalog = Request.QueryString("BD")
-            End If
             My.Settings("InfocajaConnectionString") = constructorConexion.ConnectionString
             My.Settings("Servidor") = constructorConexion.ConnectionString
             My.Settings.Save()
             vieneDePHP = CInt(Request.QueryString("U"))
-            ClaveTextBox.Text = "1234"
-            Adelante_Click(Nothing, Nothing)
         Else
             My.Settings("Servidor") = My.Settings("InfocajaConnectionString")
             My.Settings.Save()

@@ -1,5 +1,8 @@
 Imports System.Text.Json
 
+' One test at a time: the empty list of tables hides every pending line for a moment.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Prints tables 1, 4 and 5; the spool folder and the report files are this class's.</summary>
 Public Class ImpresionTests
     Private Shared ReadOnly Spool As String = Path.Combine(Navegador.Raiz, "run", "spool")
@@ -35,6 +38,13 @@ Public Class ImpresionTests
                       "CAJA|" & maestra & "BEBIDAS|1:Refresco", "COCINA||1:Hamburguesa"}, impresiones)
         Assert.Contains("Carga formato de Comanda Maestra</td><td class=""exito"">OK cargado del Sistema de ", Reimprime(n, "1", impresiones))
         Assert.Equal(5, impresiones.Count)
+        ' With no table pending the list is empty, and the click prints nothing.
+        Navegador.Filas("UPDATE Comandas SET QueHizo = 99 WHERE QueHizo = 0")
+        Try
+            Assert.Contains("No encontró nada para imprimir", n.Envia("AuditoriaImpresion.aspx", "Adelante", "Adelante").Html)
+        Finally
+            Navegador.Filas("UPDATE Comandas SET QueHizo = 0 WHERE QueHizo = 99")
+        End Try
     End Sub
 
     <Fact>

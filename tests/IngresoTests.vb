@@ -37,10 +37,12 @@ Public Class IngresoTests
     End Sub
 
     <Fact>
-    Sub EntradaConBaseDeDatosIngresaConLaClaveQueTraeElCodigo()
+    Sub EntradaConBaseDeDatosPideLaClaveYNoCambiaLaBaseDeLosDemas()
         Dim n As New Navegador
-        Assert.Equal("/Default.aspx", n.Abre("Ingreso.aspx?BD=Infocaja&U=1").Destino)
-        Assert.Contains("<a href=""AuditoriaImpresion.aspx"">", n.Abre("Default.aspx").Html)
+        Assert.Null(n.Abre("Ingreso.aspx?BD=Otra&U=1").Destino)
+        Assert.Equal("/Ingreso.aspx", n.Abre("Default.aspx").Destino)
+        Assert.Contains("Clave incorrecta !!!", n.Envia("Ingreso.aspx?BD=Otra&U=1", "ClaveTextBox", "0000", "Adelante", "Adelante").Html)
+        Assert.Equal("/Default.aspx", New Navegador().Ingresa("5678").Destino)
     End Sub
 
     <Fact>
