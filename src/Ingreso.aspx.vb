@@ -12,9 +12,7 @@ Partial Public Class Ingreso
         If Request.QueryString("BD") IsNot Nothing Then
             ' The settings serve every user, so the catalog that the URL names is not taken: the
             ' configured database stays, and the visitor logs in with a key of their own.
-            Dim constructorConexion As New SqlConnectionStringBuilder(My.Settings.InfocajaConnectionString)
-            My.Settings("InfocajaConnectionString") = constructorConexion.ConnectionString
-            My.Settings("Servidor") = constructorConexion.ConnectionString
+            My.Settings("Servidor") = My.Settings("InfocajaConnectionString")
             My.Settings.Save()
             vieneDePHP = CInt(Request.QueryString("U"))
         Else
