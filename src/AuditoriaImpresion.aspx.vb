@@ -12,40 +12,40 @@ Public Class AuditoriaImpresion
     Protected WithEvents Adelante As Global.System.Web.UI.WebControls.Button
     Protected WithEvents resultado As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
-    Private r As New iPadClass
+    Private iP As New iPadClass
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         ' Response.Redirect ends the request here, so nothing below runs when this check sends the
         ' user back to Ingreso.aspx.
-        If r.ChecaSeguridadEmpleado.GetUpperBound(0) <= 100 Then
+        If iP.ChecaSeguridadEmpleado.GetUpperBound(0) <= 100 Then
             Response.Redirect("Ingreso.aspx")
         End If
 
-        mainsubmenu.InnerHtml = r.Menu
+        mainsubmenu.InnerHtml = iP.Menu
         If Not IsPostBack Then
-            Dim saquesql As New SqlConnection(My.Settings.InfocajaConnectionString)
-            Dim yayasql As New SqlCommand
-            Dim midr As SqlDataReader = Nothing
+            Dim laConexion As New SqlConnection(My.Settings.InfocajaConnectionString)
+            Dim elcomando As New SqlCommand
+            Dim elReader As SqlDataReader = Nothing
 
-            yayasql.Connection = saquesql
+            elcomando.Connection = laConexion
 
             ' Lists only tables with pending orders (QueHizo = 0). DISTINCT gives one entry per
             ' table, not one per order.
-            yayasql.CommandText = "SELECT DISTINCT M.IdMesa, Mesa FROM Mesas M INNER JOIN Comandas C ON M.IdMesa = C.IdMesa WHERE QueHizo = 0"
+            elcomando.CommandText = "SELECT DISTINCT M.IdMesa, Mesa FROM Mesas M INNER JOIN Comandas C ON M.IdMesa = C.IdMesa WHERE QueHizo = 0"
             lasMesas.Items.Clear()
             Try
-                saquesql.Open()
-                midr = yayasql.ExecuteReader
-                If (midr.HasRows) Then
-                    Do While midr.Read
-                        lasMesas.Items.Add(New System.Web.UI.WebControls.ListItem(midr("Mesa"), midr("IdMesa")))
+                laConexion.Open()
+                elReader = elcomando.ExecuteReader
+                If (elReader.HasRows) Then
+                    Do While elReader.Read
+                        lasMesas.Items.Add(New System.Web.UI.WebControls.ListItem(elReader("Mesa"), elReader("IdMesa")))
                     Loop
                 End If
-                saquesql.Close()
+                laConexion.Close()
             Catch ex As Exception
                 resultado.InnerHtml = "<p>Error al leer Mesas:</p><p>" & ex.Message & "</p>"
-                If saquesql.State = ConnectionState.Open Then
-                    saquesql.Close()
+                If laConexion.State = ConnectionState.Open Then
+                    laConexion.Close()
                 End If
             End Try
         End If
@@ -65,18 +65,18 @@ Public Class AuditoriaImpresion
         End If
         Dim laMesa As Integer = CInt(lasMesas.SelectedValue)
         resultado.InnerHtml = ""
-        Dim saquesql As New SqlConnection(My.Settings.InfocajaConnectionString)
-        Dim yayasql As New SqlCommand
-        Dim midr As SqlDataReader
+        Dim laConexion As New SqlConnection(My.Settings.InfocajaConnectionString)
+        Dim elcomando As New SqlCommand
+        Dim elReader As SqlDataReader
 
-        yayasql.Connection = saquesql
-        yayasql.CommandType = CommandType.Text
+        elcomando.Connection = laConexion
+        elcomando.CommandType = CommandType.Text
 
         ' Each step adds a table row. The rows are wrapped in a table element only at the end, or
         ' on the early exit below.
         resultado.InnerHtml = "<tr><td>Abre conección con el servidor</td>"
         Try
-            saquesql.Open()
+            laConexion.Open()
             resultado.InnerHtml &= "<td class=""exito"">OK</td></tr>"
         Catch ex As Exception
             resultado.InnerHtml &= "<td class=""fracaso"">Error: " & ex.Message & "</td></tr>"
@@ -89,43 +89,43 @@ Public Class AuditoriaImpresion
         Dim ReporteComandaMaestraCrystal As Object = Nothing
 
         resultado.InnerHtml &= "<tr><td>Carga formato de Comanda</td>"
-        Dim resp As String = "OK cargado del Sistema de " & r.DirectorioReportes
+        Dim resp As String = "OK cargado del Sistema de " & iP.DirectorioReportes
         ' A report file already on disk takes precedence. Only when it is missing is the built-in
         ' report written out, so later requests load the disk copy. resp tells the two sources
         ' apart.
-        If Not My.Computer.FileSystem.FileExists(r.DirectorioReportes & "\Comanda.rpt") Then
+        If Not My.Computer.FileSystem.FileExists(iP.DirectorioReportes & "\Comanda.rpt") Then
             Dim TempComandaCrystal As New ReportDocument
             TempComandaCrystal = New Comanda
 
-            If (Not My.Computer.FileSystem.DirectoryExists(r.DirectorioReportes)) Then
-                My.Computer.FileSystem.CreateDirectory(r.DirectorioReportes)
+            If (Not My.Computer.FileSystem.DirectoryExists(iP.DirectorioReportes)) Then
+                My.Computer.FileSystem.CreateDirectory(iP.DirectorioReportes)
             End If
-            r.RevisaServidorCheque(TempComandaCrystal)
-            TempComandaCrystal.SaveAs(r.DirectorioReportes & "\Comanda.rpt", False)
+            iP.RevisaServidorCheque(TempComandaCrystal)
+            TempComandaCrystal.SaveAs(iP.DirectorioReportes & "\Comanda.rpt", False)
             TempComandaCrystal.Dispose()
             resp = "OK cargado del Sistema"
         End If
         ReporteComandaCrystal = New ReportDocument
-        ReporteComandaCrystal.Load(r.DirectorioReportes & "\Comanda.rpt")
+        ReporteComandaCrystal.Load(iP.DirectorioReportes & "\Comanda.rpt")
 
         resultado.InnerHtml &= "<td class=""exito"">" & resp & "</td></tr>"
 
         resultado.InnerHtml &= "<tr><td>Carga formato de Comanda Maestra</td>"
-        resp = "OK cargado del Sistema de " & r.DirectorioReportes
-        If Not My.Computer.FileSystem.FileExists(r.DirectorioReportes & "\ComandaMaestra.rpt") Then
+        resp = "OK cargado del Sistema de " & iP.DirectorioReportes
+        If Not My.Computer.FileSystem.FileExists(iP.DirectorioReportes & "\ComandaMaestra.rpt") Then
             Dim TempComandaMaestraCrystal As New ReportDocument
             TempComandaMaestraCrystal = New ComandaMaestra
 
-            If (Not My.Computer.FileSystem.DirectoryExists(r.DirectorioReportes)) Then
-                My.Computer.FileSystem.CreateDirectory(r.DirectorioReportes)
+            If (Not My.Computer.FileSystem.DirectoryExists(iP.DirectorioReportes)) Then
+                My.Computer.FileSystem.CreateDirectory(iP.DirectorioReportes)
             End If
-            r.RevisaServidorCheque(TempComandaMaestraCrystal)
-            TempComandaMaestraCrystal.SaveAs(r.DirectorioReportes & "\ComandaMaestra.rpt", False)
+            iP.RevisaServidorCheque(TempComandaMaestraCrystal)
+            TempComandaMaestraCrystal.SaveAs(iP.DirectorioReportes & "\ComandaMaestra.rpt", False)
             TempComandaMaestraCrystal.Dispose()
             resp = "OK cargado del Sistema"
         End If
         ReporteComandaMaestraCrystal = New ReportDocument
-        ReporteComandaMaestraCrystal.Load(r.DirectorioReportes & "\ComandaMaestra.rpt")
+        ReporteComandaMaestraCrystal.Load(iP.DirectorioReportes & "\ComandaMaestra.rpt")
 
         resultado.InnerHtml &= "<td class=""exito"">" & resp & "</td></tr>"
 
@@ -133,7 +133,7 @@ Public Class AuditoriaImpresion
         CType(ReporteComandaCrystal.ReportDefinition.ReportObjects.Item("Text3"), CrystalDecisions.CrystalReports.Engine.TextObject).Text = ""
 
         resultado.InnerHtml &= "<tr><td>Busca Estación de la Caja</td>"
-        Dim IdCaja As Integer = r.TraeCajaDeEstacion(laMesa)
+        Dim IdCaja As Integer = iP.TraeCajaDeEstacion(laMesa)
 
         ' A negative value means no cash register was found for the table. The session's register
         ' is the fallback. With neither, IdCaja stays negative and no printer rows match it.
@@ -146,7 +146,7 @@ Public Class AuditoriaImpresion
         resultado.InnerHtml &= "<tr><td>Ejecuta query para imprimir:</td>"
         ' On this cash register, a printer mapped to the product itself wins over one mapped to
         ' its group. DISTINCT yields each printer name once, however many orders the table has.
-        yayasql.CommandText = "SELECT DISTINCT CASE WHEN IxC1.NombreEnCaja IS NULL THEN IxC.NombreEnCaja ELSE IxC1.NombreEnCaja END as NombreEnCaja " & _
+        elcomando.CommandText = "SELECT DISTINCT CASE WHEN IxC1.NombreEnCaja IS NULL THEN IxC.NombreEnCaja ELSE IxC1.NombreEnCaja END as NombreEnCaja " & _
         "FROM Comandas C  INNER JOIN Productos P ON C.IdProducto = P.IdProducto " & _
         " INNER JOIN GrupoProductos G ON P.IdGrupo = G.IdGrupo " & _
         " LEFT JOIN ImpresorasPorGrupoProducto IxGP ON G.IdGrupo = IxGP.IdGrupo " & _
@@ -159,12 +159,12 @@ Public Class AuditoriaImpresion
         "AND CASE WHEN IxC1.NombreEnCaja IS NULL THEN IxC.NombreEnCaja ELSE IxC1.NombreEnCaja END IS NOT NULL "
 
         Try
-            midr = yayasql.ExecuteReader
-            If midr.HasRows Then
+            elReader = elcomando.ExecuteReader
+            If elReader.HasRows Then
                 resultado.InnerHtml &= "<td class=""exito"">OK</td></tr>"
-                Do While midr.Read
-                    resultado.InnerHtml &= "<tr><td>Imprimiendo Comanda en:<br>" & midr("NombreEnCaja") & "</td>"
-                    resp = r.ConfigureCrystalReports(ReporteComandaCrystal, laMesa, IdCaja, 0, "", midr("NombreEnCaja").ToString, 0)
+                Do While elReader.Read
+                    resultado.InnerHtml &= "<tr><td>Imprimiendo Comanda en:<br>" & elReader("NombreEnCaja") & "</td>"
+                    resp = iP.ConfigureCrystalReports(ReporteComandaCrystal, laMesa, IdCaja, 0, "", elReader("NombreEnCaja").ToString, 0)
                     ' A nonempty return from ConfigureCrystalReports is taken as the error
                     ' message.
                     If resp.Length > 0 Then
@@ -175,38 +175,38 @@ Public Class AuditoriaImpresion
                 Loop
             Else
                 ' The query text is shown so the missing printer mapping can be traced.
-                resultado.InnerHtml &= "<td class=""fracaso"">No encontró nada para imprimir<br>" & yayasql.CommandText & "</td></tr>"
+                resultado.InnerHtml &= "<td class=""fracaso"">No encontró nada para imprimir<br>" & elcomando.CommandText & "</td></tr>"
             End If
-            midr.Close()
+            elReader.Close()
         Catch ex As Exception
             resultado.InnerHtml &= "<td class=""fracaso"">Error al imprimir Comanda:<br>" & ex.Message & "</td></tr>"
         End Try
 
         'imprimir comanda maestra de alimentos si debe y si hay
 
-        If r(48) <> "0" Then
+        If iP(48) <> "0" Then
             resultado.InnerHtml &= "<tr><td>Imprimiendo Comanda Maestra de Alimentos</td>"
             ' The same master report object serves food and drinks, so Text3 is set before each
             ' pass.
             CType(ReporteComandaMaestraCrystal.ReportDefinition.ReportObjects.Item("Text3"), CrystalDecisions.CrystalReports.Engine.TextObject).Text = "* COMANDA MAESTRA *" & vbCrLf & "ALIMENTOS"
             ' Only food rows ('A') flagged for the master ticket count. With none, no master
             ' ticket is printed.
-            yayasql.CommandText = "SELECT COUNT(IdComanda) FROM Comandas C INNER JOIN Productos P ON C.IdProducto = P.IdProducto INNER JOIN GrupoProductos G ON G.IdGrupo = P.IdGrupo WHERE IdMesa = " & laMesa & " AND QueHizo = 0 AND Familia = 'A' AND IncluirEnComandaMaestra = 1 "
+            elcomando.CommandText = "SELECT COUNT(IdComanda) FROM Comandas C INNER JOIN Productos P ON C.IdProducto = P.IdProducto INNER JOIN GrupoProductos G ON G.IdGrupo = P.IdGrupo WHERE IdMesa = " & laMesa & " AND QueHizo = 0 AND Familia = 'A' AND IncluirEnComandaMaestra = 1 "
             Try
-                If yayasql.ExecuteScalar <> 0 Then
-                    yayasql.CommandText = "SELECT NombreEnCaja FROM Impresoras " & _
+                If elcomando.ExecuteScalar <> 0 Then
+                    elcomando.CommandText = "SELECT NombreEnCaja FROM Impresoras " & _
                         " INNER JOIN ImpresorasPorCaja AS IxC ON Impresoras.IdImpresora = IxC.IdImpresora AND IxC.IdCaja = " & IdCaja.ToString & " WHERE CHARINDEX('A',ImprimeComandaMaestra) > 0 "
-                    midr = yayasql.ExecuteReader
-                    If midr.HasRows Then
+                    elReader = elcomando.ExecuteReader
+                    If elReader.HasRows Then
                         ' Error text accumulates across every copy and every printer, so one row
                         ' reports all failures together. An empty result means all of them
                         ' succeeded.
                         resp = ""
-                        Do While midr.Read
-                            ' One pass per printer for each copy counted by r(48). For example,
-                            ' r(48) = "2" with two matching printers gives four prints.
-                            For j As Integer = 1 To CInt(r(48))
-                                resp &= r.ConfigureCrystalReports(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "A", midr("NombreEnCaja").ToString, 0)
+                        Do While elReader.Read
+                            ' One pass per printer for each copy counted by iP(48). For example,
+                            ' iP(48) = "2" with two matching printers gives four prints.
+                            For j As Integer = 1 To CInt(iP(48))
+                                resp &= iP.ConfigureCrystalReports(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "A", elReader("NombreEnCaja").ToString, 0)
                             Next
                         Loop
                         If resp.Length > 0 Then
@@ -217,7 +217,7 @@ Public Class AuditoriaImpresion
                     Else
                         resultado.InnerHtml &= "<td class=""exito"">No hay Alimentos en esta Comanda</td></tr>"
                     End If
-                    midr.Close()
+                    elReader.Close()
                 Else
                     resultado.InnerHtml &= "<td class=""exito"">No hay Alimentos en esta Comanda</td></tr>"
                 End If
@@ -227,20 +227,20 @@ Public Class AuditoriaImpresion
         End If
         'imprimir comanda maestra de bebidas si debe y si hay
 
-        If r(49) <> "0" Then
+        If iP(49) <> "0" Then
             resultado.InnerHtml &= "<tr><td>Imprimiendo Comanda Maestra de Bebidas</td>"
             CType(ReporteComandaMaestraCrystal.ReportDefinition.ReportObjects.Item("Text3"), CrystalDecisions.CrystalReports.Engine.TextObject).Text = "* COMANDA MAESTRA *" & vbCrLf & "BEBIDAS"
-            yayasql.CommandText = "SELECT COUNT(IdComanda) FROM Comandas C INNER JOIN Productos P ON C.IdProducto = P.IdProducto INNER JOIN GrupoProductos G ON G.IdGrupo = P.IdGrupo WHERE IdMesa = " & laMesa & " AND QueHizo = 0 AND Familia = 'B' AND IncluirEnComandaMaestra = 1 "
+            elcomando.CommandText = "SELECT COUNT(IdComanda) FROM Comandas C INNER JOIN Productos P ON C.IdProducto = P.IdProducto INNER JOIN GrupoProductos G ON G.IdGrupo = P.IdGrupo WHERE IdMesa = " & laMesa & " AND QueHizo = 0 AND Familia = 'B' AND IncluirEnComandaMaestra = 1 "
             Try
-                If yayasql.ExecuteScalar <> 0 Then
-                    yayasql.CommandText = "SELECT NombreEnCaja FROM Impresoras " & _
+                If elcomando.ExecuteScalar <> 0 Then
+                    elcomando.CommandText = "SELECT NombreEnCaja FROM Impresoras " & _
                         "INNER JOIN ImpresorasPorCaja AS IxC ON Impresoras.IdImpresora = IxC.IdImpresora AND IxC.IdCaja = " & IdCaja.ToString & " WHERE CHARINDEX('B',ImprimeComandaMaestra) > 0 "
-                    midr = yayasql.ExecuteReader
-                    If midr.HasRows Then
+                    elReader = elcomando.ExecuteReader
+                    If elReader.HasRows Then
                         resp = ""
-                        Do While midr.Read
-                            For j As Integer = 1 To CInt(r(49))
-                                resp &= r.ConfigureCrystalReports(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "B", midr("NombreEnCaja").ToString, 0)
+                        Do While elReader.Read
+                            For j As Integer = 1 To CInt(iP(49))
+                                resp &= iP.ConfigureCrystalReports(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "B", elReader("NombreEnCaja").ToString, 0)
                             Next
                         Loop
                         If resp.Length > 0 Then
@@ -251,7 +251,7 @@ Public Class AuditoriaImpresion
                     Else
                         resultado.InnerHtml &= "<td class=""exito"">No hay Bebidas en esta Comanda</td></tr>"
                     End If
-                    midr.Close()
+                    elReader.Close()
                 Else
                     resultado.InnerHtml &= "<td class=""exito"">No hay Bebidas en esta Comanda</td></tr>"
                 End If
@@ -263,8 +263,8 @@ Public Class AuditoriaImpresion
 
         ' The reader steps catch their own errors, so the connection is closed and both reports
         ' are released here after all of them.
-        If saquesql.State = ConnectionState.Open Then
-            saquesql.Close()
+        If laConexion.State = ConnectionState.Open Then
+            laConexion.Close()
         End If
         ReporteComandaCrystal.Dispose()
         ReporteComandaMaestraCrystal.Dispose()

@@ -3,13 +3,13 @@ Partial Public Class EditaPaquete
     Public laVersion As String = My.Settings.Version
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim ISession As New iPadClass
-        If ISession.ChecaSeguridadEmpleado.GetUpperBound(0) <= 100 Then
+        Dim iP As New iPadClass
+        If iP.ChecaSeguridadEmpleado.GetUpperBound(0) <= 100 Then
             Response.Redirect("Ingreso.aspx")
         End If
 
         Dim CualEmpleado(5000) As Integer
-        Dim LaSeguridad() As Integer = ISession.ChecaSeguridadEmpleado
+        Dim LaSeguridad() As Integer = iP.ChecaSeguridadEmpleado
         Dim LaSeguridadEmpleado As Integer
 
         If Session("s_IdEmpleado") IsNot Nothing Then
@@ -55,11 +55,11 @@ Partial Public Class EditaPaquete
         ' IndexOf gives -1, so the whole name is kept.
         Me.PrecioPaquete.Value = Me.cualPaquete.InnerText.Substring(Me.cualPaquete.InnerText.IndexOf("$") + 1)
 
-        Me.mainsubmenu.InnerHtml = ISession.Menu
-        Me.olEdita.InnerHtml = ISession.LeeProductosDeUnPaquete(CInt(Request.QueryString("IdProducto")))
+        Me.mainsubmenu.InnerHtml = iP.Menu
+        Me.olEdita.InnerHtml = iP.LeeProductosDeUnPaquete(CInt(Request.QueryString("IdProducto")))
         ' "0" is the default when no IdComanda is given, and then no quantities are loaded.
         If IdComanda <> 0 Then
-            Me.Cantidades.Value = ISession.LeeComandaPaquete(CInt(IdComanda))
+            Me.Cantidades.Value = iP.LeeComandaPaquete(CInt(IdComanda))
         End If
     End Sub
 End Class

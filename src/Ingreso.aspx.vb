@@ -21,8 +21,8 @@ Partial Public Class Ingreso
         End If
         Session.Contents.RemoveAll()
         Version.Text = My.Settings.Version
-        Dim mini As New iPadClass
-        avisoNuevaVersion.Text = mini.ChecaVersion
+        Dim iP As New iPadClass
+        avisoNuevaVersion.Text = iP.ChecaVersion
 
     End Sub
 
@@ -111,8 +111,8 @@ Partial Public Class Ingreso
             End If
 
             'Campana simple para saber cuando se usa el IT
-            Dim elit As New iPadClass
-            elit.EscribeError("El usuario " & NombreCompletoEmpleado & " se logeo en Movil versión " & My.Settings.Version, "O")
+            Dim iP As New iPadClass
+            iP.EscribeError("El usuario " & NombreCompletoEmpleado & " se logeo en Movil versión " & My.Settings.Version, "O")
             'termina
 
             Response.Redirect("Default.aspx")
