@@ -148,9 +148,9 @@ Partial Public Class Ingreso
             If miNic.GetPhysicalAddress.ToString <> "" Then
                 mac = miNic.GetPhysicalAddress.ToString
 
-                Dim vigenereBytes As Byte() = System.Text.Encoding.Unicode.GetBytes(mac)
+                Dim macBytes As Byte() = System.Text.Encoding.Unicode.GetBytes(mac)
                 Dim encriptado As New SHA1CryptoServiceProvider
-                Dim Codigo As String = Convert.ToBase64String(encriptado.ComputeHash(vigenereBytes))
+                Dim Codigo As String = Convert.ToBase64String(encriptado.ComputeHash(macBytes))
 
                 elcomando.CommandText = "SELECT IdCaja, Descripcion, ImpresoraCheques, ImpresoraFacturas, PaperSize, TieneLectoraDeTarjeta, LeePedidosInternet, IdPrecioEspecial FROM Cajas WHERE Codigo = @Codigo"
                 elcomando.Parameters.Clear()
