@@ -164,8 +164,8 @@ Public Class AuditoriaImpresion
                 resultado.InnerHtml &= "<td class=""exito"">OK</td></tr>"
                 Do While elReader.Read
                     resultado.InnerHtml &= "<tr><td>Imprimiendo Comanda en:<br>" & elReader("NombreEnCaja") & "</td>"
-                    resp = iP.ConfigureCrystalReports(ReporteComandaCrystal, laMesa, IdCaja, 0, "", elReader("NombreEnCaja").ToString, 0)
-                    ' A nonempty return from ConfigureCrystalReports is taken as the error
+                    resp = iP.ImprimeComanda(ReporteComandaCrystal, laMesa, IdCaja, 0, "", elReader("NombreEnCaja").ToString, 0)
+                    ' A nonempty return from ImprimeComanda is taken as the error
                     ' message.
                     If resp.Length > 0 Then
                         resultado.InnerHtml &= "<td class=""fracaso"">Error al imprimir Comanda:<br>" & resp & "</td></tr>"
@@ -206,7 +206,7 @@ Public Class AuditoriaImpresion
                             ' One pass per printer for each copy counted by iP(48). For example,
                             ' iP(48) = "2" with two matching printers gives four prints.
                             For j As Integer = 1 To CInt(iP(48))
-                                resp &= iP.ConfigureCrystalReports(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "A", elReader("NombreEnCaja").ToString, 0)
+                                resp &= iP.ImprimeComanda(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "A", elReader("NombreEnCaja").ToString, 0)
                             Next
                         Loop
                         If resp.Length > 0 Then
@@ -240,7 +240,7 @@ Public Class AuditoriaImpresion
                         resp = ""
                         Do While elReader.Read
                             For j As Integer = 1 To CInt(iP(49))
-                                resp &= iP.ConfigureCrystalReports(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "B", elReader("NombreEnCaja").ToString, 0)
+                                resp &= iP.ImprimeComanda(ReporteComandaMaestraCrystal, laMesa, IdCaja, 1, "B", elReader("NombreEnCaja").ToString, 0)
                             Next
                         Loop
                         If resp.Length > 0 Then

@@ -208,7 +208,7 @@ Public Class iPadClass
     ''' lines of the family that the master ticket includes. NumComanda 0 takes every order.
     ''' Returns "" or the error.
     ''' </summary>
-    Public Function ConfigureCrystalReports(ByVal reporte As ReportDocument, ByVal IdMesa As Integer, ByVal IdCaja As Integer, ByVal maestra As Integer,
+    Public Function ImprimeComanda(ByVal reporte As ReportDocument, ByVal IdMesa As Integer, ByVal IdCaja As Integer, ByVal maestra As Integer,
                                             ByVal familia As String, ByVal impresora As String, ByVal NumComanda As Integer) As String
         Dim sql As String = "SELECT C.IdComanda, C.NumComanda, M.Mesa, P.NomProducto, C.Cantidad, C.Modificadores, C.Cantidades, C.Tiempo, C.Persona " _
             & "FROM Comandas C INNER JOIN Productos P ON C.IdProducto = P.IdProducto INNER JOIN Mesas M ON C.IdMesa = M.IdMesa " _
