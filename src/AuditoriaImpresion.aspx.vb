@@ -85,8 +85,8 @@ Public Class AuditoriaImpresion
         End Try
 
         'si tiene el crap EL formato de comanda, mandar imprimir, si no, generarlo desde el programador
-        Dim ReporteComandaCrystal As Object = Nothing
-        Dim ReporteComandaMaestraCrystal As Object = Nothing
+        Dim ReporteComandaCrystal As ReportDocument = Nothing
+        Dim ReporteComandaMaestraCrystal As ReportDocument = Nothing
 
         resultado.InnerHtml &= "<tr><td>Carga formato de Comanda</td>"
         Dim resp As String = "OK cargado del Sistema de " & iP.DirectorioReportes
@@ -94,8 +94,7 @@ Public Class AuditoriaImpresion
         ' report written out, so later requests load the disk copy. resp tells the two sources
         ' apart.
         If Not My.Computer.FileSystem.FileExists(iP.DirectorioReportes & "\Comanda.rpt") Then
-            Dim TempComandaCrystal As New ReportDocument
-            TempComandaCrystal = New Comanda
+            Dim TempComandaCrystal As ReportDocument = New Comanda
 
             If (Not My.Computer.FileSystem.DirectoryExists(iP.DirectorioReportes)) Then
                 My.Computer.FileSystem.CreateDirectory(iP.DirectorioReportes)
@@ -113,8 +112,7 @@ Public Class AuditoriaImpresion
         resultado.InnerHtml &= "<tr><td>Carga formato de Comanda Maestra</td>"
         resp = "OK cargado del Sistema de " & iP.DirectorioReportes
         If Not My.Computer.FileSystem.FileExists(iP.DirectorioReportes & "\ComandaMaestra.rpt") Then
-            Dim TempComandaMaestraCrystal As New ReportDocument
-            TempComandaMaestraCrystal = New ComandaMaestra
+            Dim TempComandaMaestraCrystal As ReportDocument = New ComandaMaestra
 
             If (Not My.Computer.FileSystem.DirectoryExists(iP.DirectorioReportes)) Then
                 My.Computer.FileSystem.CreateDirectory(iP.DirectorioReportes)

@@ -6,7 +6,7 @@ Public Class EditaProducto
         Version.Text = My.Settings.Version
         Dim iP As New iPadClass
         If iP.ChecaSeguridadEmpleado.GetUpperBound(0) <= 100 Then Response.Redirect("Ingreso.aspx")
-        Dim Acceso(5000) As Integer
+        Dim Acceso() As Integer
         Dim IdEmpleado As Integer = 0
 
         Acceso = iP.ChecaSeguridadEmpleado
