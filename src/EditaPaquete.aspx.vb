@@ -8,14 +8,6 @@ Partial Public Class EditaPaquete
             Response.Redirect("Ingreso.aspx")
         End If
 
-        Dim CualEmpleado(5000) As Integer
-        Dim LaSeguridad() As Integer = iP.ChecaSeguridadEmpleado
-        Dim LaSeguridadEmpleado As Integer
-
-        If Session("s_IdEmpleado") IsNot Nothing Then
-            LaSeguridadEmpleado = CInt(Session("s_IdEmpleado"))
-        End If
-
         If Not IsPostBack Then
             ' Only a referrer on this same host is kept as the return page. This is set on first
             ' load only, so postbacks keep the original.
