@@ -9,15 +9,12 @@ Partial Public Class Ingreso
     Public LaFraseDeEmpleados As String = "FRASE_EMPLEADOS_PLACEHOLDER"
     Dim vieneDePHP As Integer = 0
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        ' The settings serve every user, so a catalog named in the URL (?BD=) is not taken: the
+        ' configured database stays, and the visitor logs in with a key of their own.
+        My.Settings("Servidor") = My.Settings("InfocajaConnectionString")
+        My.Settings.Save()
         If Request.QueryString("BD") IsNot Nothing Then
-            ' The settings serve every user, so the catalog that the URL names is not taken: the
-            ' configured database stays, and the visitor logs in with a key of their own.
-            My.Settings("Servidor") = My.Settings("InfocajaConnectionString")
-            My.Settings.Save()
             vieneDePHP = CInt(Request.QueryString("U"))
-        Else
-            My.Settings("Servidor") = My.Settings("InfocajaConnectionString")
-            My.Settings.Save()
         End If
         Session.Contents.RemoveAll()
         Version.Text = My.Settings.Version
